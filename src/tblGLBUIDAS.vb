@@ -286,7 +286,7 @@ Partial Public Class tblGLBUIDAS
     ' Only the file name of the built-in path is kept, placed in the given folder. Example:
     ' DataPath "D:\Data" gives "D:\Data\GLBUIDAS.LXD". The DataPath property setter, unlike this,
     ' replaces the whole path.
-    pvDataPath = IO.Path.Combine(DataPath, IO.Path.GetFileName(pvDataPath))
+    pvDataPath = IO.Path.Combine(DataPath, IO.Path.GetFileName(pvDataPath.Replace("\", "/")))
     pvFieldsIntern.initi()
   End Sub
   ''' <summary>
@@ -297,7 +297,7 @@ Partial Public Class tblGLBUIDAS
   ''' <param name="Trim_Strings"></param><remarks>Strings also will be truncated 
   ''' if a \0 character is found.</remarks>
   Public Sub New(ByVal DataPath As String, ByVal Trim_Strings As Boolean)
-    pvDataPath = IO.Path.Combine(DataPath, IO.Path.GetFileName(pvDataPath))
+    pvDataPath = IO.Path.Combine(DataPath, IO.Path.GetFileName(pvDataPath.Replace("\", "/")))
     pvTrimStrings = Trim_Strings
     pvFieldsIntern.initi()
   End Sub
