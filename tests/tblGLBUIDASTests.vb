@@ -7,7 +7,8 @@ Public Class tblGLBUIDASTests
   Private ReadOnly sFolder As String = IO.Directory.CreateTempSubdirectory().FullName
 
   Public Sub New()
-    File.Copy(Path.Combine(AppContext.BaseDirectory, "GLBUIDAS.LXD"), Path.Combine(sFolder, "GLBUIDAS.LXD"))
+    File.Copy(Path.Combine(AppContext.BaseDirectory, "GLBUIDAS.LXD"),
+              Path.Combine(sFolder, "GLBUIDAS.LXD"))
   End Sub
   Public Sub Dispose() Implements IDisposable.Dispose
     IO.Directory.Delete(sFolder, True)
@@ -21,7 +22,8 @@ Public Class tblGLBUIDASTests
   ''' <summary>Inserts a record with a new UID and the given source table and state.</summary>
   Private Function Insert(ByVal oTable As tblGLBUIDAS, ByVal sTable As String,
                           Optional ByVal iState As Int16 = 0) As Guid
-    oTable.Fields = New FieldsClass With {.fldSourceDomainUid = "DOMAIN", .fldSourcePointerTable = sTable,
+    oTable.Fields = New FieldsClass With {.fldSourceDomainUid = "DOMAIN",
+                                          .fldSourcePointerTable = sTable,
                                           .fldUID = Guid.NewGuid, .fldStateCd = iState}
     Assert.Equal(0S, oTable.btrInsert(KeyName.NoCurrencyChange))
     Return oTable.fldUID
@@ -51,18 +53,20 @@ Public Class tblGLBUIDASTests
     Dim oWritten As New FieldsClass With {
       .fldSourceDomainUid = New String("d"c, 40), .fldSourcePointerTable = "SRCTABLE",
       .fldSourcePointerCd = "SRCCD", .fldSourcePointerId = Int64.MaxValue - 7,
-      .fldOwnerDomainUid = "OWNERDOMAIN", .fldOwnerPointerTable = "OWNTABLE", .fldOwnerPointerCd = "OWNCD",
-      .fldOwnerPointerId = -42, .fldUID = Guid.NewGuid, .fldStateCd = -3, .fldRemark = New String("r"c, 100),
+      .fldOwnerDomainUid = "OWNERDOMAIN", .fldOwnerPointerTable = "OWNTABLE",
+      .fldOwnerPointerCd = "OWNCD", .fldOwnerPointerId = -42, .fldUID = Guid.NewGuid,
+      .fldStateCd = -3, .fldRemark = New String("r"c, 100),
       .fldParamNumber = 123456789, .fldDummy200 = New String("x"c, 200)}
     oTable.Fields = oWritten
     ' Each segment sgmNN_Name of a key holds the record's fldName.
-    Dim AssertKeyHoldsRecord = Sub(eKey As KeyName)
-                                 Dim oKey As Object = CallByName(oTable.Keys, eKey.ToString, CallType.Get)
-                                 For Each oSegment In oKey.GetType.GetProperties
-                                   Assert.Equal(CallByName(oWritten, "fld" & oSegment.Name.Substring(6), CallType.Get),
-                                                oSegment.GetValue(oKey))
-                                 Next
-                               End Sub
+    Dim AssertKeyHoldsRecord =
+      Sub(eKey As KeyName)
+        Dim oKey As Object = CallByName(oTable.Keys, eKey.ToString, CallType.Get)
+        For Each oSegment In oKey.GetType.GetProperties
+          Assert.Equal(CallByName(oWritten, "fld" & oSegment.Name.Substring(6), CallType.Get),
+                       oSegment.GetValue(oKey))
+        Next
+      End Sub
     Assert.Equal(0S, oTable.btrInsert(KeyName.Idx2))
     AssertKeyHoldsRecord(KeyName.Idx2)
     Assert.Equal(5S, oTable.btrInsert(KeyName.Idx0))
@@ -125,9 +129,13 @@ Public Class tblGLBUIDASTests
                  End While
                  Return sSeen & iStat
                End Function
-    Assert.Equal("ABC9", Walk(oTable.btrGetFirst(KeyName.Idx2), Function() oTable.btrGetNext(KeyName.Idx2)))
-    Assert.Equal("CBA9", Walk(oTable.btrGetLast(KeyName.Idx2), Function() oTable.btrGetPrevious(KeyName.Idx2)))
-    Assert.Equal("CBA9", Walk(oTable.btrGetFirst(KeyName.Idx4), Function() oTable.btrGetNext(KeyName.Idx4)))
+    Assert.Equal("ABC9", Walk(oTable.btrGetFirst(KeyName.Idx2),
+                              Function() oTable.btrGetNext(KeyName.Idx2)))
+    Assert.Equal("CBA9", Walk(oTable.btrGetLast(KeyName.Idx2),
+                              Function() oTable.btrGetPrevious(KeyName.Idx2)))
+    ' Idx4 starts with the state: 1 C, 2 B, 3 A.
+    Assert.Equal("CBA9", Walk(oTable.btrGetFirst(KeyName.Idx4),
+                              Function() oTable.btrGetNext(KeyName.Idx4)))
     Dim pKeyBuffer As IntPtr = IntPtr.Zero
     Assert.Equal("ABC9", Walk(oTable.btrGetFirst(KeyName.Idx2),
                               Function() oTable.btrGetNext(KeyName.Idx2, pKeyBuffer)))

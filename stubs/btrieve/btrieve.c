@@ -373,7 +373,7 @@ static short call(unsigned short opcode, unsigned char *pb, unsigned char *data,
   case 27:
     if (knum == 0) hd->single = -1;
     else if (knum == -2) hd->nmulti = 0;
-    else if (knum == -1) {
+    else if (knum == -1 && *dlen >= 4) {
       memcpy(&slot, data, 4);
       for (int j = 0; j < hd->nmulti; j++)
         if (hd->multi[j] == slot) hd->multi[j--] = hd->multi[--hd->nmulti];
