@@ -42,6 +42,22 @@ static char curdir[PATH_MAX];
 
 static int hexval(char c) { return c <= '9' ? c - '0' : (c | 32) - 'a' + 10; }
 
+/* Appends a slot holding rec (NULL: a deleted slot) and gives its number. */
+static int add_slot(bfile *f, unsigned char *rec) {
+  if (f->nslots == f->cap) {
+    f->cap = f->cap ? 2 * f->cap : 16;
+    f->slots = realloc(f->slots, f->cap * sizeof *f->slots);
+  }
+  f->slots[f->nslots] = rec;
+  return f->nslots++;
+}
+
+static void free_file(bfile *f) {
+  for (int s = 0; s < f->nslots; s++) free(f->slots[s]);
+  free(f->slots);
+  free(f);
+}
+
 static int load(bfile *f) {
   FILE *fp = fopen(f->path, "r");
   char *line = NULL;
@@ -53,15 +69,11 @@ static int load(bfile *f) {
     while (n && (line[n - 1] == '\n' || line[n - 1] == '\r')) line[--n] = 0;
     if (indata) {
       unsigned char *rec = NULL;
-      if (f->nslots == f->cap) {
-        f->cap = f->cap ? 2 * f->cap : 16;
-        f->slots = realloc(f->slots, f->cap * sizeof *f->slots);
-      }
       if (line[0] != '-' && n >= 2 * f->reclen) {
         rec = malloc(f->reclen);
         for (int i = 0; i < f->reclen; i++) rec[i] = hexval(line[2 * i]) << 4 | hexval(line[2 * i + 1]);
       }
-      f->slots[f->nslots++] = rec;
+      add_slot(f, rec);
     } else if (!strncmp(line, "record ", 7)) f->reclen = atoi(line + 7);
     else if (!strncmp(line, "page ", 5)) f->page = atoi(line + 5);
     else if (!strncmp(line, "version ", 8)) f->version = atoi(line + 8);
@@ -227,13 +239,7 @@ static int insert(handle *h, const unsigned char *rec, int len, int *slot) {
   if (h->mode == -2) return 46;
   if (len != f->reclen) return 22;
   if (duplicate(f, rec, -1)) return 5;
-  if (f->nslots == f->cap) {
-    f->cap = f->cap ? 2 * f->cap : 16;
-    f->slots = realloc(f->slots, f->cap * sizeof *f->slots);
-  }
-  f->slots[f->nslots] = malloc(len);
-  memcpy(f->slots[f->nslots], rec, len);
-  *slot = f->nslots++;
+  *slot = add_slot(f, memcpy(malloc(len), rec, len));
   save(f);
   return 0;
 }
@@ -276,9 +282,7 @@ static short open_file(unsigned char *pb, const unsigned char *data, short dlen,
   if ((f->owner[0] && strcmp(f->owner, sent)) || h == MAXHANDLES) {
     if (!f->refs) {
       files = f->next;
-      for (int s = 0; s < f->nslots; s++) free(f->slots[s]);
-      free(f->slots);
-      free(f);
+      free_file(f);
     }
     return h == MAXHANDLES ? 87 : 51;
   }
@@ -298,9 +302,7 @@ static void close_file(unsigned char *pb, int h) {
   if (--f->refs) return;
   for (p = &files; *p != f; p = &(*p)->next) {}
   *p = f->next;
-  for (int s = 0; s < f->nslots; s++) free(f->slots[s]);
-  free(f->slots);
-  free(f);
+  free_file(f);
 }
 
 static short call(unsigned short opcode, unsigned char *pb, unsigned char *data, short *dlen,
