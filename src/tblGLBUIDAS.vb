@@ -1449,7 +1449,8 @@ Partial Public Class tblGLBUIDAS
   ''' </summary><returns>Btrieve errorcode.</returns><remarks>See the Statistics region 
   ''' for properties holding the statistical information.</remarks>
   Public Overridable Function btrGetStat() As Int16
-    Dim DataLength As Int16 = 506
+    ' The reply holds the 16-byte file spec and a 16-byte spec for each of the 37 key segments.
+    Dim DataLength As Int16 = 608
     Dim pData As IntPtr = Marshal.AllocHGlobal(DataLength)
     Dim pKeyBuffer As IntPtr = Marshal.AllocHGlobal(pbKBL)
     Dim iStat As Int16 = BTRCALL(15, Me.pvPB, pData, DataLength,

@@ -359,14 +359,31 @@ static short call(unsigned short opcode, unsigned char *pb, unsigned char *data,
     }
     save(f);
     return 0;
-  case 15:
+  case 15: {
+    /* The file spec (16 bytes), then a 16-byte spec for each key segment: position (from 1),
+     * length, flags (0x10 more segments follow, 0x100 extended type), key count, type. */
+    int n = 16;
+    for (int k = 0; k < f->nkeys; k++) n += 16 * f->keys[k].nsegs;
+    if (*dlen < n) return 22;
+    memset(data, 0, n);
     memcpy(data, &(short){ f->reclen }, 2);
     memcpy(data + 2, &(short){ f->page }, 2);
     data[4] = f->nkeys;
     data[5] = f->version;
     memcpy(data + 6, &(int){ count(f) }, 4);
-    *dlen = 10;
+    n = 16;
+    for (int k = 0; k < f->nkeys; k++)
+      for (int j = 0; j < f->keys[k].nsegs; j++, n += 16) {
+        segment *sg = &f->keys[k].segs[j];
+        memcpy(data + n, &(short){ sg->off + 1 }, 2);
+        memcpy(data + n + 2, &(short){ sg->len }, 2);
+        memcpy(data + n + 4, &(short){ 0x100 | (j + 1 < f->keys[k].nsegs ? 0x10 : 0) }, 2);
+        memcpy(data + n + 6, &(int){ count(f) }, 4);
+        data[n + 10] = sg->type == 'z' ? 11 : sg->type == 'i' ? 1 : 14;
+      }
+    *dlen = n;
     return 0;
+  }
   case 22:
     if (cur < 0) return 8;
     memcpy(data, &cur, 4);
