@@ -1476,23 +1476,23 @@ Partial Public Class tblGLBUIDAS
   Public Overridable Function btrSetDirectory(ByVal ClientId() As Byte) As Int16
     ' The directory is sent zero-terminated: Length + 1 bytes with the last one set to 0. An empty
     ' Directory sends a single zero byte.
-    Dim pPos_Block As IntPtr = Marshal.AllocHGlobal(Me.pvDirectory.Length + 1)
+    Dim pDirectory As IntPtr = Marshal.AllocHGlobal(Me.pvDirectory.Length + 1)
     Marshal.Copy(Encoding.Default.GetBytes(Me.pvDirectory), _
-                 0, pPos_Block, Me.pvDirectory.Length)
-    Cmmn_WriteByte(pPos_Block, Me.pvDirectory.Length, 0)
-    Dim iStat As Int16 = BTRCALLID(17, Nothing, System.IntPtr.Zero, 0, pPos_Block, 0, 0, ClientId)
-    Marshal.FreeHGlobal(pPos_Block)
+                 0, pDirectory, Me.pvDirectory.Length)
+    Cmmn_WriteByte(pDirectory, Me.pvDirectory.Length, 0)
+    Dim iStat As Int16 = BTRCALLID(17, Nothing, System.IntPtr.Zero, 0, pDirectory, 0, 0, ClientId)
+    Marshal.FreeHGlobal(pDirectory)
     Return iStat
   End Function
   ''' <summary>
   ''' Btrieve function SetDirectory() = 17
   ''' </summary><returns></returns>
   Public Overridable Function btrSetDirectory() As Int16
-    Dim pPos_Block As IntPtr = Marshal.AllocHGlobal(Me.pvDirectory.Length + 1)
-    Marshal.Copy(Encoding.Default.GetBytes(Me.pvDirectory), 0, pPos_Block, Me.pvDirectory.Length)
-    Cmmn_WriteByte(pPos_Block, Me.pvDirectory.Length, 0)
-    Dim iStat As Int16 = BTRCALL(17, Nothing, System.IntPtr.Zero, 0, pPos_Block, 0, 0)
-    Marshal.FreeHGlobal(pPos_Block)
+    Dim pDirectory As IntPtr = Marshal.AllocHGlobal(Me.pvDirectory.Length + 1)
+    Marshal.Copy(Encoding.Default.GetBytes(Me.pvDirectory), 0, pDirectory, Me.pvDirectory.Length)
+    Cmmn_WriteByte(pDirectory, Me.pvDirectory.Length, 0)
+    Dim iStat As Int16 = BTRCALL(17, Nothing, System.IntPtr.Zero, 0, pDirectory, 0, 0)
+    Marshal.FreeHGlobal(pDirectory)
     Return iStat
   End Function
 
@@ -1503,14 +1503,14 @@ Partial Public Class tblGLBUIDAS
   ''' <param name="ClientId">Bytes 0-15 set as a GUID or use TransationId 
   ''' from bytes 0-9</param><returns></returns>
   Public Overridable Function btrGetDirectory(ByVal Disk_Drive_nr As Int16, ByVal ClientId() As Byte) As Int16
-    Dim pPos_Block As IntPtr = Marshal.AllocHGlobal(Me.pbKBL)
+    Dim pDirectory As IntPtr = Marshal.AllocHGlobal(Me.pbKBL)
     ' The engine writes a zero-terminated path into the 255-byte buffer, and PtrToStringAnsi reads
     ' it up to that zero. Directory changes only when the status is 0.
-    Dim iStat As Int16 = BTRCALLID(18, Nothing, System.IntPtr.Zero, 0, pPos_Block, Me.pbKBL,
+    Dim iStat As Int16 = BTRCALLID(18, Nothing, System.IntPtr.Zero, 0, pDirectory, Me.pbKBL,
                                    Disk_Drive_nr, ClientId)
     'Copy Btrieve struct to Lynx 
-    If iStat = 0 Then pvDirectory = Marshal.PtrToStringAnsi(pPos_Block)
-    Marshal.FreeHGlobal(pPos_Block)
+    If iStat = 0 Then pvDirectory = Marshal.PtrToStringAnsi(pDirectory)
+    Marshal.FreeHGlobal(pDirectory)
     Return iStat
   End Function
   ''' <summary>
@@ -1518,12 +1518,12 @@ Partial Public Class tblGLBUIDAS
   ''' </summary>
   ''' <param name="Disk_Drive_nr">Nummer of a disk drive</param><returns></returns>
   Public Overridable Function btrGetDirectory(ByVal Disk_Drive_nr As Int16) As Int16
-    Dim pPos_Block As IntPtr = Marshal.AllocHGlobal(Me.pbKBL)
-    Dim iStat As Int16 = BTRCALL(18, Nothing, System.IntPtr.Zero, 0, pPos_Block, Me.pbKBL,
+    Dim pDirectory As IntPtr = Marshal.AllocHGlobal(Me.pbKBL)
+    Dim iStat As Int16 = BTRCALL(18, Nothing, System.IntPtr.Zero, 0, pDirectory, Me.pbKBL,
                                  Disk_Drive_nr)
     'Copy Btrieve struct to Lynx 
-    If iStat = 0 Then pvDirectory = Marshal.PtrToStringAnsi(pPos_Block)
-    Marshal.FreeHGlobal(pPos_Block)
+    If iStat = 0 Then pvDirectory = Marshal.PtrToStringAnsi(pDirectory)
+    Marshal.FreeHGlobal(pDirectory)
     Return iStat
   End Function
 
