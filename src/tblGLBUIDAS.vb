@@ -579,7 +579,7 @@ Partial Public Class tblGLBUIDAS
     ' The open mode travels in the key-number argument, and the data path goes in the key-buffer
     ' slot. pvPB receives the position block that every later call on this instance passes back,
     ' so one instance stands for one open file.
-    Dim iStat As Int16 = BTRCALLID(0, Me.pvPB, pBuffer, BufferCount, pDta_Path, 255,
+    Dim iStat As Int16 = BTRCALLID(0, Me.pvPB, pBuffer, BufferCount, pDta_Path, pbKBL,
                                    Mode, ClientId)
     ' The owner buffer is allocated only when BufferCount is above 0, so it is freed only in that
     ' case. Both buffers are released right after the call, whatever the status.
@@ -608,7 +608,7 @@ Partial Public Class tblGLBUIDAS
     End If
     Marshal.Copy(Encoding.Default.GetBytes(sDta_Path), 0, pDta_Path, iDta_Path - 1)
     Cmmn_WriteByte(pDta_Path, iDta_Path - 2, 0)
-    Dim iStat As Int16 = BTRCALL(0, Me.pvPB, pBuffer, BufferCount, pDta_Path, 255,
+    Dim iStat As Int16 = BTRCALL(0, Me.pvPB, pBuffer, BufferCount, pDta_Path, pbKBL,
                                  Mode)
     If BufferCount > 0 Then Marshal.FreeHGlobal(pBuffer)
     Marshal.FreeHGlobal(pDta_Path)
