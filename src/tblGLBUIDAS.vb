@@ -1671,10 +1671,9 @@ Partial Public Class tblGLBUIDAS
   Public Overridable Function btrUnlock(ByVal UnlockKey As Unlock, ByVal Position As System.IntPtr,
                                         ByVal ClientId() As Byte) As Int16
     Dim DataLength As Int16
-    ' For an IntPtr, Nothing and IntPtr.Zero are the same value, so both tests agree. A non-zero
-    ' Position sends 4 bytes, which the OneRecordFromMultipleRecordLock variant (-1) needs to name
-    ' the record. With no position, no data is sent.
-    If Position = Nothing OrElse Position = IntPtr.Zero Then
+    ' A non-zero Position sends 4 bytes, which the OneRecordFromMultipleRecordLock variant (-1)
+    ' needs to name the record. With no position, no data is sent.
+    If Position = IntPtr.Zero Then
       DataLength = 0
     Else
       DataLength = 4
@@ -1692,7 +1691,7 @@ Partial Public Class tblGLBUIDAS
   Public Overridable Function btrUnlock(ByVal UnlockKey As Unlock,
                                         ByVal Position As System.IntPtr) As Int16
     Dim DataLength As Int16
-    If Position = Nothing OrElse Position = IntPtr.Zero Then
+    If Position = IntPtr.Zero Then
       DataLength = 0
     Else
       DataLength = 4
