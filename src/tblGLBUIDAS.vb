@@ -228,7 +228,7 @@ Partial Public Class tblGLBUIDAS
     ''' </summary>
     <MarshalAs(UnmanagedType.ByValArray, SizeConst:=200)> Friend a_306() As Char
     ''' <summary>When a FieldsClass_priv structure is first used it requires to be initilized.</summary>
-    Friend Sub initi()
+    Friend Sub Init()
       ' Allocates the 16 slots that the ByValArray at offset 182 declares, matching the 16 bytes
       ' of a Guid.
       ReDim a_182(15)
@@ -268,9 +268,9 @@ Partial Public Class tblGLBUIDAS
 
 #Region " BaseClass *****************************************************************************"
   Public Sub New()
-    ' Every constructor calls initi, so the internal structure never starts with Nothing in place
+    ' Every constructor calls Init, so the internal structure never starts with Nothing in place
     ' of its Guid array.
-    pvFieldsIntern.initi()
+    pvFieldsIntern.Init()
   End Sub
   ''' <summary>
   ''' Sets a flag whether to trim-left and trim-right all strings that are
@@ -280,14 +280,14 @@ Partial Public Class tblGLBUIDAS
   ''' if a \0 character is found.</remarks>
   Public Sub New(ByVal Trim_Strings As Boolean)
     pvTrimStrings = Trim_Strings
-    pvFieldsIntern.initi()
+    pvFieldsIntern.Init()
   End Sub
   Public Sub New(ByVal DataPath As String)
     ' Only the file name of the built-in path is kept, placed in the given folder. Example:
     ' DataPath "D:\Data" gives "D:\Data\GLBUIDAS.LXD". The DataPath property setter, unlike this,
     ' replaces the whole path.
     pvDataPath = IO.Path.Combine(DataPath, IO.Path.GetFileName(pvDataPath.Replace("\", "/")))
-    pvFieldsIntern.initi()
+    pvFieldsIntern.Init()
   End Sub
   ''' <summary>
   ''' Sets the first argument to the location of the database and the second
@@ -299,7 +299,7 @@ Partial Public Class tblGLBUIDAS
   Public Sub New(ByVal DataPath As String, ByVal Trim_Strings As Boolean)
     pvDataPath = IO.Path.Combine(DataPath, IO.Path.GetFileName(pvDataPath.Replace("\", "/")))
     pvTrimStrings = Trim_Strings
-    pvFieldsIntern.initi()
+    pvFieldsIntern.Init()
   End Sub
 #End Region
 
