@@ -499,7 +499,7 @@ Partial Public Class tblGLBUIDAS
     ' PtrToStructure builds a fresh structure from the returned bytes and replaces pvFieldsIntern.
     ' The values are then copied into the existing pvFields object, so a FieldsClass reference
     ' taken from Fields changes on every successful read.
-    pvFieldsIntern = CType(Marshal.PtrToStructure(pPtr1, GetType(FieldsClass_priv)), FieldsClass_priv)
+    pvFieldsIntern = Marshal.PtrToStructure(Of FieldsClass_priv)(pPtr1)
     pvFields.fldSourceDomainUid = pvFieldsIntern.a_000
     pvFields.fldSourcePointerTable = pvFieldsIntern.a_041
     pvFields.fldSourcePointerCd = pvFieldsIntern.a_062
